@@ -91,9 +91,19 @@ Public Class Service1
     Public WithEvents InLog As System.Diagnostics.EventLog
 
     Protected Overrides Sub OnStart(ByVal args() As String)
+        CheckProduct()
+        WatchWMI()
+        If StartWMI Then
+            query.QueryString = "SELECT * FROM GARNELIA_EVENT"
+            watcher.Scope = NewScope
+            watcher.Query = query
+            AddHandler watcher.EventArrived, AddressOf HandleEvent
+            watcher.Start()
+        End If
     End Sub
 
     Protected Overrides Sub OnStop()
+        watcher.Stop()
     End Sub
 
     Public Sub New()
