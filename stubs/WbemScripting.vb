@@ -12,7 +12,7 @@ Namespace WbemScripting
         Friend Const EventClass As String = "GARNELIA_EVENT"
 
         Friend Function Folder(ByVal wmiNamespace As String) As String
-            Return Path.Combine(Environment.GetEnvironmentVariable("WBEM_REPOSITORY"), wmiNamespace.Replace("\"c, "/"c))
+            Return Path.Combine(Environment.GetEnvironmentVariable("WBEM_REPOSITORY"), wmiNamespace)
         End Function
 
         Friend Function LineCount(ByVal file As String) As Integer
