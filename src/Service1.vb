@@ -140,7 +140,7 @@ Public Class Service1
     ''' </summary>
     Private Sub HandleEvent(ByVal sender As Object, ByVal e As EventArrivedEventArgs)
         Getevdata = GarneliaOBJ.ExecMethod_("GetEvent")
-       value = Getevdata.Properties_.Item("Data", 0).Value
+        value = Getevdata.Properties_.Item("Data", 0).Value
         ' On the listed boards, where CheckProduct sets WMI250 False, event data 250 is dropped.
         If value = 250 And Not WMI250 Then Exit Sub
         ' Only 80 and 81 are written to EsOutLog, as "Arg001^80" or "Arg001^81"; every other value
