@@ -39,7 +39,10 @@ Namespace WbemScripting
 
         Public Function [Get](ByVal relPath As String) As SWbemObject
             For Each instance In InstancesOf(relPath.Substring(0, relPath.IndexOf("."c)))
-                If instance.Path_.RelPath = relPath Then Return instance
+                If instance.Path_.RelPath = relPath Then
+                    instance.fetched = LineCount(Path.Combine(folder, EventClass))
+                    Return instance
+                End If
             Next
             Throw New ArgumentException("Not found: " & relPath)
         End Function
@@ -56,7 +59,7 @@ Namespace WbemScripting
         Private ReadOnly folder As String
         Private ReadOnly values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         ' GetEvent hands out the events raised after this object was got, oldest first.
-        Private fetched As Integer
+        Friend fetched As Integer
 
         Friend Sub New(ByVal folder As String, ByVal wmiClass As String, ByVal line As String)
             Me.folder = folder
@@ -65,7 +68,6 @@ Namespace WbemScripting
                 values(nameValue(0)) = nameValue(1)
                 If Path_ Is Nothing Then Path_ = New SWbemObjectPath(wmiClass & "." & nameValue(0) & "=""" & nameValue(1) & """")
             Next
-            fetched = LineCount(Path.Combine(folder, EventClass))
         End Sub
 
         Public ReadOnly Property Path_ As SWbemObjectPath
